@@ -151,10 +151,10 @@ Module MergeXMLTV
                             iCounter = 1
                             sID = elemChildChannels.GetAttribute("id")
                             ' The new entry is not appended yet, so this loop never matches
-                            ' itself. Only @id is checked, across all files. Example: if "bbc1" is
-                            ' already listed from another file, replace-id becomes "bbc1_2", or
-                            ' "bbc1_3" if "bbc1_2" is also taken as an id.
-                            While _xmlConfigFile.SelectSingleNode("/config/channel[@id='" & sID & "']") IsNot Nothing
+                            ' itself. A replace-id already handed out, in any file, counts as
+                            ' taken. Example: if "bbc1" is already given, replace-id becomes
+                            ' "bbc1_2", or "bbc1_3" if "bbc1_2" is also taken.
+                            While _xmlConfigFile.SelectSingleNode("/config/channel[@replace-id='" & sID & "']") IsNot Nothing
                                 iCounter += 1
                                 sID = elemChildChannels.GetAttribute("id") & "_" & iCounter.ToString.Trim
                             End While
