@@ -101,7 +101,7 @@ Public Class MergeXMLTVTests
 
         Dim tv = Load("tv.xml")
         Assert.Equal({"keep", "moved", "new"}, Values(tv, "/tv/channel/@id"))
-        Assert.Equal({"Kept"}, tv.SelectNodes("/tv/channel[@id='keep']/display-name").Cast(Of XmlNode)().Select(Function(n) n.InnerText))
+        Assert.Equal({"Kept"}, Values(tv, "/tv/channel[@id='keep']/display-name/text()"))
         Assert.Equal({"keep", "keep", "moved", "new"}, Values(tv, "/tv/programme/@channel"))
         Assert.Equal("J1", tv.SelectSingleNode("/tv/programme[2]/title").InnerText)
         Assert.Equal({"keep", "drop", "join", "move", "new"}, Values(Load("cfg.xml"), "/config/channel/@id"))
