@@ -114,7 +114,7 @@ Module MergeXMLTV
                         ' Entries are keyed on both channel id and source path exactly as given on
                         ' the command line. The same channel in two files gets two entries, and a
                         ' differently written path to the same file also creates new entries.
-                        tmpNode = _xmlConfigFile.SelectSingleNode("/config/channel[@id='" & tmpElem.GetAttribute("id") & "' and @file='" & sSourceFile & "']")
+                        tmpNode = _xmlConfigFile.SelectSingleNode("/config/channel[@id=" & XPathLiteral(tmpElem.GetAttribute("id")) & " and @file=" & XPathLiteral(sSourceFile) & "]")
                         If tmpNode Is Nothing Then
                             'Add element to xmlconfig
                             tmpNode = _xmlConfigFile.CreateElement("channel")
@@ -154,7 +154,7 @@ Module MergeXMLTV
                             ' itself. A replace-id already handed out, in any file, counts as
                             ' taken. Example: if "bbc1" is already given, replace-id becomes
                             ' "bbc1_2", or "bbc1_3" if "bbc1_2" is also taken.
-                            While _xmlConfigFile.SelectSingleNode("/config/channel[@replace-id='" & sID & "']") IsNot Nothing
+                            While _xmlConfigFile.SelectSingleNode("/config/channel[@replace-id=" & XPathLiteral(sID) & "]") IsNot Nothing
                                 iCounter += 1
                                 sID = elemChildChannels.GetAttribute("id") & "_" & iCounter.ToString.Trim
                             End While
@@ -196,7 +196,7 @@ Module MergeXMLTV
                         ' Programmes whose channel has no config entry are dropped. On a first run
                         ' this includes programmes listed before their channel in the source,
                         ' because the entry is only created when the channel element is read.
-                        tmpNode = _xmlConfigFile.SelectSingleNode("/config/channel[@id='" & tmpElem.GetAttribute("channel") & "' and @file='" & sSourceFile & "']")
+                        tmpNode = _xmlConfigFile.SelectSingleNode("/config/channel[@id=" & XPathLiteral(tmpElem.GetAttribute("channel")) & " and @file=" & XPathLiteral(sSourceFile) & "]")
                         If tmpNode IsNot Nothing Then
                             Select Case tmpNode.Attributes.GetNamedItem("action").Value.ToLower
                                 ' Merge puts programmes under the replace-id, so they join the
@@ -214,6 +214,14 @@ Module MergeXMLTV
         _sourcefile = Nothing
 
     End Sub
+
+    ''' <summary>
+    ''' Quotes a value for an XPath expression. XPath strings have no escape character, so the value
+    ''' is joined with concat() and each apostrophe is given in double quotes.
+    ''' </summary>
+    Function XPathLiteral(ByVal sValue As String) As String
+        Return "concat('', '" & sValue.Replace("'", "', ""'"", '") & "')"
+    End Function
 
     ''' <summary>
     ''' A new config exists only in memory until Main saves it at the end of the run.

@@ -58,14 +58,14 @@ Public Class MergeXMLTVTests
     Public Sub FirstMergeCreatesConfigAndPutsChannelsBeforeProgrammes()
         Write("a.xml", "<tv><channel id=""bbc1""><display-name>BBC One</display-name><display-name>BBC1</display-name></channel>" &
                        "<programme channel=""bbc1"" start=""1""><title>News</title></programme></tv>")
-        Write("b.xml", Source("bbc1", "BBC 1 HD", "Film"))
-        Run("cfg.xml", "tv.xml", "a.xml", "missing.xml", "b.xml")
+        Write("b's.xml", Source("bbc1", "BBC 1 HD", "Film"))
+        Run("cfg.xml", "tv.xml", "a.xml", "missing.xml", "b's.xml")
 
         Dim cfg = Load("cfg.xml")
         Dim first = CType(cfg.SelectSingleNode("/config/channel[@file='a.xml']"), XmlElement)
         Assert.Equal({"Copy", "BBC One", "BBC1", "BBC One", "bbc1", "bbc1"},
                      {"action", "display-name", "display-name2", "replace-name", "id", "replace-id"}.Select(Function(a) first.GetAttribute(a)))
-        Assert.Equal({"a.xml", "b.xml"}, Values(cfg, "/config/channel/@file"))
+        Assert.Equal({"a.xml", "b's.xml"}, Values(cfg, "/config/channel/@file"))
         Assert.Equal({"bbc1", "bbc1_2"}, Values(cfg, "/config/channel/@replace-id"))
 
         Dim tv = Load("tv.xml")
@@ -120,11 +120,11 @@ Public Class MergeXMLTVTests
     <Fact>
     Public Sub SameChannelInThreeFilesGetsDistinctReplaceIds()
         For Each f In {"a.xml", "b.xml", "c.xml"}
-            Write(f, Source("bbc1", "BBC One", f))
+            Write(f, Source("bbc'1", "BBC One", f))
         Next
         Run("cfg.xml", "tv.xml", "a.xml", "b.xml", "c.xml")
-        Assert.Equal({"bbc1", "bbc1_2", "bbc1_3"}, Values(Load("cfg.xml"), "/config/channel/@replace-id"))
-        Assert.Equal({"bbc1", "bbc1_2", "bbc1_3"}, Values(Load("tv.xml"), "/tv/channel/@id"))
+        Assert.Equal({"bbc'1", "bbc'1_2", "bbc'1_3"}, Values(Load("cfg.xml"), "/config/channel/@replace-id"))
+        Assert.Equal({"bbc'1", "bbc'1_2", "bbc'1_3"}, Values(Load("tv.xml"), "/tv/channel/@id"))
     End Sub
 
 End Class
