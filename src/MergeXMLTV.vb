@@ -107,7 +107,7 @@ Module MergeXMLTV
         If System.IO.File.Exists(sSourceFile) Then
             _sourcefile.Load(sSourceFile)
 
-            For Each elemChildChannels As XmlElement In _sourcefile.DocumentElement.ChildNodes
+            For Each elemChildChannels As XmlElement In _sourcefile.DocumentElement.SelectNodes("*")
                 Select Case elemChildChannels.Name.ToLower
                     Case "channel"
                         tmpElem = _xmlWorkDoc.ImportNode(elemChildChannels, True)
@@ -128,7 +128,7 @@ Module MergeXMLTV
                             ' Extra display-names are stored as numbered attributes: the third
                             ' becomes display-name3. The first also becomes the default
                             ' replace-name.
-                            For Each tmpDisplayElem In elemChildChannels.ChildNodes
+                            For Each tmpDisplayElem In elemChildChannels.SelectNodes("display-name")
                                 iCounter += 1
                                 Select Case iCounter
                                     Case 1

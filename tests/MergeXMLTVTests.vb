@@ -56,7 +56,7 @@ Public Class MergeXMLTVTests
 
     <Fact>
     Public Sub FirstMergeCreatesConfigAndPutsChannelsBeforeProgrammes()
-        Write("a.xml", "<tv><channel id=""bbc1""><display-name>BBC One</display-name><display-name>BBC1</display-name></channel>" &
+        Write("a.xml", "<tv><!-- guide --><channel id=""bbc1""><display-name>BBC One</display-name><display-name>BBC1</display-name></channel>" &
                        "<programme channel=""bbc1"" start=""1""><title>News</title></programme></tv>")
         Write("b's.xml", Source("bbc1", "BBC 1 HD", "Film"))
         Run("cfg.xml", "tv.xml", "a.xml", "missing.xml", "b's.xml")
