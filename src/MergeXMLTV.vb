@@ -107,10 +107,10 @@ Module MergeXMLTV
         If System.IO.File.Exists(sSourceFile) Then
             _sourcefile.Load(sSourceFile)
 
-            For Each elemChildChannels As XmlElement In _sourcefile.DocumentElement.SelectNodes("*")
-                Select Case elemChildChannels.Name.ToLower
+            For Each elemChild As XmlElement In _sourcefile.DocumentElement.SelectNodes("*")
+                Select Case elemChild.Name.ToLower
                     Case "channel"
-                        tmpElem = _xmlWorkDoc.ImportNode(elemChildChannels, True)
+                        tmpElem = _xmlWorkDoc.ImportNode(elemChild, True)
                         ' Entries are keyed on both channel id and source path exactly as given on
                         ' the command line. The same channel in two files gets two entries, and a
                         ' differently written path to the same file also creates new entries.
@@ -128,7 +128,7 @@ Module MergeXMLTV
                             ' Extra display-names are stored as numbered attributes: the third
                             ' becomes display-name3. The first also becomes the default
                             ' replace-name.
-                            For Each tmpDisplayElem In elemChildChannels.SelectNodes("display-name")
+                            For Each tmpDisplayElem In elemChild.SelectNodes("display-name")
                                 iCounter += 1
                                 Select Case iCounter
                                     Case 1
@@ -146,17 +146,17 @@ Module MergeXMLTV
                             Next
 
                             tmpAttrib = _xmlConfigFile.CreateAttribute("id")
-                            tmpAttrib.Value = elemChildChannels.GetAttribute("id")
+                            tmpAttrib.Value = elemChild.GetAttribute("id")
                             tmpNode.Attributes.Append(tmpAttrib)
                             iCounter = 1
-                            sID = elemChildChannels.GetAttribute("id")
+                            sID = elemChild.GetAttribute("id")
                             ' The new entry is not appended yet, so this loop never matches
                             ' itself. A replace-id already handed out, in any file, counts as
                             ' taken. Example: if "bbc1" is already given, replace-id becomes
                             ' "bbc1_2", or "bbc1_3" if "bbc1_2" is also taken.
                             While _xmlConfigFile.SelectSingleNode("/config/channel[@replace-id=" & XPathLiteral(sID) & "]") IsNot Nothing
                                 iCounter += 1
-                                sID = elemChildChannels.GetAttribute("id") & "_" & iCounter.ToString.Trim
+                                sID = elemChild.GetAttribute("id") & "_" & iCounter.ToString.Trim
                             End While
                             tmpAttrib = _xmlConfigFile.CreateAttribute("replace-id")
                             tmpAttrib.Value = sID
@@ -192,7 +192,7 @@ Module MergeXMLTV
                         End Select
 
                     Case "programme"
-                        tmpElem = _xmlWorkDoc.ImportNode(elemChildChannels, True)
+                        tmpElem = _xmlWorkDoc.ImportNode(elemChild, True)
                         ' Programmes whose channel has no config entry are dropped. On a first run
                         ' this includes programmes listed before their channel in the source,
                         ' because the entry is only created when the channel element is read.
