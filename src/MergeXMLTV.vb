@@ -97,7 +97,7 @@ Module MergeXMLTV
 
     Sub ProcessSourceXMLTV(ByVal sSourceFile As String)
 
-        Dim _sourcefile As New XmlDocument
+        Dim xmlSourceFile As New XmlDocument
         Dim tmpNode As XmlNode
         Dim tmpAttrib As XmlAttribute
         Dim tmpElem As XmlElement
@@ -105,9 +105,9 @@ Module MergeXMLTV
 
         ' A missing source file is skipped silently and adds no config entries.
         If System.IO.File.Exists(sSourceFile) Then
-            _sourcefile.Load(sSourceFile)
+            xmlSourceFile.Load(sSourceFile)
 
-            For Each elemChild As XmlElement In _sourcefile.DocumentElement.SelectNodes("*")
+            For Each elemChild As XmlElement In xmlSourceFile.DocumentElement.SelectNodes("*")
                 Select Case elemChild.Name.ToLower
                     Case "channel"
                         tmpElem = _xmlWorkDoc.ImportNode(elemChild, True)
@@ -211,7 +211,7 @@ Module MergeXMLTV
         End If
 
         'Destroy XmlDocument
-        _sourcefile = Nothing
+        xmlSourceFile = Nothing
 
     End Sub
 
